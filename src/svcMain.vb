@@ -8,6 +8,11 @@ Public Class svcMain
 
 #Region " Component Designer generated code "
 
+    Public Sub New()
+        MyBase.New()
+        InitializeComponent()
+    End Sub
+
     'Required by the Component Designer
     Private components As System.ComponentModel.IContainer
 
@@ -225,9 +230,9 @@ Public Class svcMain
 #End Region
 #Region "Public Methods"
         Public Sub runApp()
-            ' A null operation makes ShellExecute use the file's default verb. The result code is
+            ' An empty operation makes ShellExecute use the file's default verb. The result code is
             ' not checked.
-            Call ShellExecute(0, Nothing, appPath, appArgs, getPath, appShow)
+            Call ShellExecute(0, "", appPath, appArgs, getPath, appShow)
         End Sub
 #End Region
 #Region "Private Methods"
@@ -365,7 +370,7 @@ Public Class svcMain
     Protected Overrides Sub OnStart(ByVal args() As String)
         ' Add code here to start your service. This method should set things
         ' in motion so your service can do its work.
-        Dim strFile As String = AppDomain.CurrentDomain.BaseDirectory & DEFAULT_LOGFILE
+        Dim strFile As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, DEFAULT_LOGFILE)
         Dim strLoadStatus As String = ""
         Dim thisService As New ServiceProcess.ServiceController(Me.ServiceName)
         Try
