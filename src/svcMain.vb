@@ -116,6 +116,7 @@ Public Class svcMain
             Public cronData As String = ""
             Public cronValue As Integer = 0
             Public cronLast As String = ""
+            Public cronStep As Boolean = False
         End Class
 #End Region
 
@@ -143,6 +144,11 @@ Public Class svcMain
                         Else
                             .cronValue = 0
                         End If
+                        .cronStep = Not bIntervalCheck
+                    ElseIf .cronData.IndexOf("/") > 0 Then
+                        ' Until its value changes again, an interval field keeps its last step's result.
+                        strCheck = .cronData.Split("/"c)(0)
+                        bIntervalCheck = Not .cronStep
                     Else
                         strCheck = .cronData
                     End If
@@ -237,12 +243,12 @@ Public Class svcMain
 #End Region
 #Region "Private Methods"
         Private Function getPath() As String
-            ' The working directory is the program's folder. A path with no backslash is passed as
-            ' its own directory.
+            ' The working directory is the program's folder. A path with no backslash gets an empty
+            ' directory, so the program is found on the search path and runs in the current folder.
             If appPath.IndexOf("\") >= 0 Then
                 Return appPath.Substring(0, appPath.LastIndexOf("\"))
             Else
-                Return appPath
+                Return ""
             End If
         End Function
 #End Region
@@ -278,8 +284,9 @@ Public Class svcMain
     End Function
 
     Private Function LoadCronJobs(ByVal strCronFile As String, Optional ByRef strErrOut As String = "") As Boolean
+        Dim fsCrontab As System.IO.FileStream = Nothing
         Try
-            Dim fsCrontab As New System.IO.FileStream(strCronFile, IO.FileMode.Open, IO.FileAccess.Read)
+            fsCrontab = New System.IO.FileStream(strCronFile, IO.FileMode.Open, IO.FileAccess.Read)
             Dim stmrStrmReader As New System.IO.StreamReader(fsCrontab)
             Dim strRead As String = ""
             Dim iCtr As Integer = 0
@@ -306,6 +313,7 @@ Public Class svcMain
             Return True
         Catch e As Exception
             strErrOut = e.Message
+            If fsCrontab IsNot Nothing Then fsCrontab.Close()
             Return False
         End Try
     End Function
@@ -439,10 +447,10 @@ Public Class svcMain
             If cronJob.ProcessCronJob(dtExecutionTime) Then
                 sThisJob = cronJob.cronJob
                 sThisArgs = ""
-                ' When the command holds at least two quotes, the text between the first two is
+                ' When the command starts with a quote and holds another, the text between the two is
                 ' the program and everything after the second quote is the argument string. For
                 ' example, "C:\My App\a.exe" -x gives program C:\My App\a.exe and arguments " -x".
-                If sThisJob.IndexOf("""") >= 0 AndAlso sThisJob.IndexOf("""") <> sThisJob.LastIndexOf("""") Then
+                If sThisJob.IndexOf("""") = 0 AndAlso sThisJob.IndexOf("""") <> sThisJob.LastIndexOf("""") Then
                     sThisArgs = sThisJob.Substring(sThisJob.IndexOf("""", sThisJob.IndexOf("""") + 1) + 1)
                     sThisJob = sThisJob.Substring(1, sThisJob.IndexOf("""", sThisJob.IndexOf("""") + 1) - 1)
                 ElseIf sThisJob.IndexOf(" ") > 0 Then
@@ -472,28 +480,26 @@ Public Class svcMain
                             & "DayOfWeek: " & cronJob.cronCriteria(4).cronData & " (" & GetCurrentConstraint(4, dtExecutionTime) & ")" & vbCrLf _
                             & "Job: " & sThisJob, EventLogEntryType.Information)
                     End If
-                    If m_iLogLevel >= LOGLEVEL_CONSTS.LOGLEVEL_SOME Then m_iHourRunCount += 1
+                    If m_iLogLevel >= LOGLEVEL_CONSTS.LOGLEVEL_SOME Then Threading.Interlocked.Increment(m_iHourRunCount)
                 Catch ex As Exception
                     If m_iLogLevel >= LOGLEVEL_CONSTS.LOGLEVEL_ALL Then
                         System.Diagnostics.EventLog.WriteEntry(Me.ServiceName, "Could not execute file (" & sThisJob & ")" & vbCrLf _
                         & vbCrLf & "Error: " & ex.Message, EventLogEntryType.Error)
                     End If
-                    If m_iLogLevel >= LOGLEVEL_CONSTS.LOGLEVEL_SOME Then m_iHourFailCount += 1
+                    If m_iLogLevel >= LOGLEVEL_CONSTS.LOGLEVEL_SOME Then Threading.Interlocked.Increment(m_iHourFailCount)
                 End Try
             End If
         Next
     End Sub
 
     ''' <summary>
-    ''' The interval of 3.6E+006 ms is one hour. Counts are reset after each report, so every report
+    ''' The interval of 3.6E+006 ms is one hour. Counts are reset as each report reads them, so every report
     ''' covers only the past hour.
     ''' </summary>
     Private Sub timerReport_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles timerReport.Elapsed
         m_iHourReportCount += 1
         System.Diagnostics.EventLog.WriteEntry(Me.ServiceName, "Hourly Report (#" & CStr(m_iHourReportCount) & ") :" & vbCrLf & vbCrLf _
-            & "Total Jobs Executed: " & m_iHourRunCount.ToString & vbCrLf _
-            & "Total Jobs Failed: " & m_iHourFailCount.ToString, EventLogEntryType.Information)
-        m_iHourRunCount = 0
-        m_iHourFailCount = 0
+            & "Total Jobs Executed: " & Threading.Interlocked.Exchange(m_iHourRunCount, 0).ToString & vbCrLf _
+            & "Total Jobs Failed: " & Threading.Interlocked.Exchange(m_iHourFailCount, 0).ToString, EventLogEntryType.Information)
     End Sub
 End Class

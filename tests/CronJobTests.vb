@@ -50,6 +50,13 @@ Public Class CronJobTests
             results.Add(everyThird.ProcessCronJob(Loaded.AddMinutes(minute - Loaded.Minute)))
         Next
         Assert.Equal({False, False, True, False, False, True}, results)
+        ' Between changes of the hour, "*/2" keeps the result of its last step.
+        Dim everySecondHour As svcMain.clsCronJob = Job("* */2 * * *")
+        results.Clear()
+        For Each minutes As Integer In {1, 50, 51, 110, 111}
+            results.Add(everySecondHour.ProcessCronJob(Loaded.AddMinutes(minutes)))
+        Next
+        Assert.Equal({False, False, False, True, True}, results)
     End Sub
 
     <Fact>

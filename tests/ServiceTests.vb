@@ -148,15 +148,17 @@ Public Class ServiceTests
         Dim plain As String = Recorder("record")
         Dim spaced As String = Recorder(Path.Combine("with space", "record"))
         Start(Schedule("crontab.txt", "# every minute", "", "* * * * * s:0 " & plain & " styled",
-            "* * * * * """ & spaced & """ quoted args", "* * * * * " & plain & " plain args"), "/logall")
+            "* * * * * """ & spaced & """ quoted args", "* * * * * " & plain & " plain args",
+            "* * * * * sh " & plain & " on ""the path"""), "/logall")
 
-        Assert.True(WaitFor(Function() Recorded().Length = 3))
-        Assert.Equal({"plain args", "quoted args", "styled"}, Recorded())
-        Assert.True(WaitFor(Function() Entries().Length = 4))
+        Assert.True(WaitFor(Function() Recorded().Length = 4))
+        Assert.Equal({"on the path", "plain args", "quoted args", "styled"}, Recorded())
+        Assert.True(WaitFor(Function() Entries().Length = 5))
         Assert.Contains("Executed Job #1", Entries()(1))
         Assert.EndsWith("Job: " & plain, Entries()(1))
         Assert.EndsWith("Job: " & spaced, Entries()(2))
         Assert.EndsWith("Job: " & plain, Entries()(3))
+        Assert.EndsWith("Job: sh", Entries()(4))
     End Sub
 
     <Fact>
