@@ -19,6 +19,12 @@ Public Class CronJobTests
         Return Job(fields).ProcessCronJob(Loaded.AddMinutes(minute - Loaded.Minute))
     End Function
 
+    ''' <summary>One job's results on successive ticks, given in minutes after load.</summary>
+    Private Shared Function Ticks(ByVal fields As String, ByVal ParamArray minutesAfterLoad() As Integer) As Boolean()
+        Dim thisJob As svcMain.clsCronJob = Job(fields)
+        Return minutesAfterLoad.Select(Function(minutes) thisJob.ProcessCronJob(Loaded.AddMinutes(minutes))).ToArray()
+    End Function
+
     <Fact>
     Public Sub StarsValuesListsAndRanges()
         Assert.True(Matches("* * * * *", 0))
@@ -44,19 +50,9 @@ Public Class CronJobTests
 
     <Fact>
     Public Sub IntervalsCountStepsFromLoadAndABlockedStepFailsTheJob()
-        Dim everyThird As svcMain.clsCronJob = Job("*/3 * * * *")
-        Dim results As New List(Of Boolean)
-        For minute As Integer = 11 To 16
-            results.Add(everyThird.ProcessCronJob(Loaded.AddMinutes(minute - Loaded.Minute)))
-        Next
-        Assert.Equal({False, False, True, False, False, True}, results)
+        Assert.Equal({False, False, True, False, False, True}, Ticks("*/3 * * * *", 1, 2, 3, 4, 5, 6))
         ' Between changes of the hour, "*/2" keeps the result of its last step.
-        Dim everySecondHour As svcMain.clsCronJob = Job("* */2 * * *")
-        results.Clear()
-        For Each minutes As Integer In {1, 50, 51, 110, 111}
-            results.Add(everySecondHour.ProcessCronJob(Loaded.AddMinutes(minutes)))
-        Next
-        Assert.Equal({False, False, False, True, True}, results)
+        Assert.Equal({False, False, False, True, True}, Ticks("* */2 * * *", 1, 50, 51, 110, 111))
     End Sub
 
     <Fact>
