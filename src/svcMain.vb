@@ -300,11 +300,11 @@ Public Class svcMain
                         Dim strArray() As String = strRead.Split(ControlChars.Lf)
                         For iCtr = 0 To strArray.GetUpperBound(0)
                             If strArray(iCtr).Length > 0 AndAlso (Not strArray(iCtr).StartsWith("#") And strArray(iCtr).IndexOf(" ") > 0) Then
-                                LoadCrobJob(strArray(iCtr))
+                                LoadCronJob(strArray(iCtr))
                             End If
                         Next
                     ElseIf strRead.IndexOf(" ") > 0 Then
-                        LoadCrobJob(strRead)
+                        LoadCronJob(strRead)
                     End If
                 End If
             End While
@@ -318,7 +318,7 @@ Public Class svcMain
         End Try
     End Function
 
-    Private Sub LoadCrobJob(ByVal thisLine As String)
+    Private Sub LoadCronJob(ByVal thisLine As String)
         Dim thisArray() As String
         Dim iCtr As Integer = 0
         Dim iLoc As Integer = 0

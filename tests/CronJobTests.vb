@@ -1,5 +1,5 @@
 ''' <summary>
-''' The matching rules of clsCronJob.ProcessCronJob, on jobs built as LoadCrobJob builds them: each
+''' The matching rules of clsCronJob.ProcessCronJob, on jobs built as LoadCronJob builds them: each
 ''' field's text, with its last value set to the value current at load.
 ''' </summary>
 Public Class CronJobTests
