@@ -59,7 +59,7 @@ Public Class svcMain
 #Region "Constant Declarations"
     Private Const LOGALL_ARG As String = "/logall"
     Private Const LOGNONE_ARG As String = "/lognone"
-    Private Const DEFAULT_LOGFILE As String = "crontab.txt"
+    Private Const DEFAULT_CRONFILE As String = "crontab.txt"
     Private Const TIMER_INTERVAL As Integer = 60000
     Public Const CRITERIA_COUNT As Integer = 5
     Private Enum LOGLEVEL_CONSTS
@@ -378,7 +378,7 @@ Public Class svcMain
     Protected Overrides Sub OnStart(ByVal args() As String)
         ' Add code here to start your service. This method should set things
         ' in motion so your service can do its work.
-        Dim strFile As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, DEFAULT_LOGFILE)
+        Dim strFile As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, DEFAULT_CRONFILE)
         Dim strLoadStatus As String = ""
         Dim thisService As New ServiceProcess.ServiceController(Me.ServiceName)
         Try
