@@ -441,7 +441,7 @@ Public Class svcMain
 
         ' The timer starts at one second so the first check comes right after start-up. It is then
         ' widened to one minute.
-        If timerMain.Interval < 60000 Then timerMain.Interval = 60000
+        If timerMain.Interval < TIMER_INTERVAL Then timerMain.Interval = TIMER_INTERVAL
         For Each cronJob As clsCronJob In m_cronJobs
             iCtr += 1
             If cronJob.ProcessCronJob(dtExecutionTime) Then
